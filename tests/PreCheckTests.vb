@@ -20,6 +20,7 @@ Public Class PreCheckTests
 
     Public Sub Dispose() Implements IDisposable.Dispose
         Registry.LocalMachine.DeleteSubKeyTree("SOFTWARE\DrasaZa", False)
+        Directory.Delete(Root, True)
     End Sub
 
     Private Shared Function NewFolder() As String
