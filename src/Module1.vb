@@ -58,7 +58,7 @@ Module Module1
                         ' if the user tries to repair his DrasaZa installation twice
                         ' without restarting the computer in between.
                         Dim T As Integer = 2000 * 3600
-                        If Environment.TickCount > T Then
+                        If (Environment.TickCount And &HFFFFFFFFL) > T Then
                             Message = String.Format(GetMessage(3), mQv.ProductVersion)
                             Status = eStatus.ask
                         End If
@@ -120,13 +120,14 @@ Module Module1
                     Else
                         ' Download DrasaZa setup
                         Dim fn As String = Environment.GetFolderPath(Environment.SpecialFolder.Desktop) & "\qv73_setup.exe"
-                        Dim url_qv7_setup As String = "http://downloads.navigation-suite.example/software/qv7/qv73_setup.exe"
+                        Dim url_qv7_setup As String = "https://downloads.navigation-suite.example/software/qv7/qv73_setup.exe"
+                        Dim dwld_ok As Boolean = False
                         Try
                             My.Computer.Network.DownloadFile(url_qv7_setup, fn, "", "", True, 10000, True, FileIO.UICancelOption.DoNothing)
+                            dwld_ok = File.Exists(fn)
                         Catch ex As Exception
 
                         End Try
-                        Dim dwld_ok As Boolean = File.Exists(fn)
 
                         ' Install DrasaZa silently
                         If dwld_ok AndAlso RunExternal(fn, "/silent", True) = 0 Then
@@ -266,15 +267,16 @@ Module Module1
 
     Public Function RunExternal(ByVal exe As String, ByVal params As String, ByVal wait_until_done As Boolean) As Integer
         Try
-            Dim pr As New Process
-            pr.StartInfo.FileName = exe
-            pr.StartInfo.Arguments = params
-            pr.Start()
-            If wait_until_done Then
-                pr.WaitForExit()
-                Return pr.ExitCode
-            End If
-            Return 0
+            Using pr As New Process
+                pr.StartInfo.FileName = exe
+                pr.StartInfo.Arguments = params
+                pr.Start()
+                If wait_until_done Then
+                    pr.WaitForExit()
+                    Return pr.ExitCode
+                End If
+                Return 0
+            End Using
         Catch ex As Exception
             Return -1
         End Try

@@ -76,7 +76,7 @@ Public Class PreCheckTests
         Assert.Equal((0, CType(Nothing, String)), Run("OK", "qv7_setup", "7.3.0.0", "en"))
         Install("7.3.0.0")
         Dim r = Run("Cancel", "qv7_setup", "7.3.0.0", "en")
-        Assert.Equal(Environment.TickCount > 7200000, r.text IsNot Nothing)
+        Assert.Equal((Environment.TickCount And &HFFFFFFFFL) > 7200000, r.text IsNot Nothing)
         Assert.Equal(If(r.text Is Nothing, 0, 1), r.rc)
     End Sub
 
@@ -136,7 +136,7 @@ Public Class PreCheckTests
         Try
             For i As Integer = 1 To 240
                 Try
-                    Using New Net.Sockets.TcpClient("127.0.0.1", 80)
+                    Using New Net.Sockets.TcpClient("127.0.0.1", 443)
                     End Using
                     Exit For
                 Catch ex As Net.Sockets.SocketException
