@@ -45,7 +45,7 @@ Module Module1
             Select Case SetupName
                 Case "qv7_setup"
                     ' Is current version installed?
-                    If CBool(IsEasyroutesQv7Installed()) Then
+                    If IsEasyroutesQv7Installed() Then
 
                         Message = String.Format(GetMessage(3), mQv.ProductVersion)
                         Status = eStatus.ask
@@ -179,7 +179,7 @@ Module Module1
         End Try
     End Sub
 
-    Private Function IsEasyroutesQv7Installed()
+    Private Function IsEasyroutesQv7Installed() As Boolean
         Try
             If mQv IsNot Nothing Then
                 Dim rk As RegistryKey = My.Computer.Registry.LocalMachine.OpenSubKey("SOFTWARE\DrasaZa\7")
@@ -188,14 +188,13 @@ Module Module1
                     rk.Close()
                     rk = Nothing
                     Dim fn As String = dir_install & "\Easyroutes.exe"
-                    Dim rc As Boolean = Directory.Exists(dir_install) AndAlso File.Exists(fn)
-                    Return rc
+                    Return Directory.Exists(dir_install) AndAlso File.Exists(fn)
                 End If
             End If
         Catch ex As Exception
 
         End Try
-        Return Nothing
+        Return False
     End Function
 
     Private Function GetMessage(ByVal i As Integer) As String
